@@ -203,7 +203,7 @@ Class MainWindow
 
         InfoUpdate("Detecting device...")
         SerialPortNames = SerialPort.GetPortNames()
-        For Each text In SerialPortNames
+        For Each text As String In SerialPortNames
             InfoUpdate(text)
             If isConnected = False Then
                 ConnectionCheck(text)
