@@ -114,7 +114,7 @@ Public Class KeyBoard
 
     Private Sub Combination_Click(sender As Object, e As RoutedEventArgs)
         ' A modifier is accepted only on a single-character key, so captions such as "F1", "Space"
-        ' or "Num0" never take one.
+        ' or "L-Click" never take one.
         If keyPrimary.Length = 1 Then
             keySecondary = DirectCast(sender, Button).Content
             DisplayAssinedKey()
@@ -126,7 +126,7 @@ Public Class KeyBoard
         If keySecondary = "" Then
             AssignedKeyLabel.Content = keyPrimary
         Else
-            ' For example, "LCtrl + a".
+            ' For example, "L-Ctrl + a".
             AssignedKeyLabel.Content = keySecondary + " + " + keyPrimary
         End If
 
