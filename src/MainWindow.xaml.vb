@@ -761,6 +761,72 @@ Class MainWindow
 
 
     Public Sub AlignStd()
+        ' Key Shapes
+        KeyPositionStd.Visibility = Visibility.Visible
+        KeyPositionFlip.Visibility = Visibility.Hidden
+
+        '  Qty1
+        Key1.Margin = New Thickness(340, 92, 0, 0)
+        Key6.Margin = New Thickness(340, 132, 0, 0)
+        Key11.Margin = New Thickness(340, 172, 0, 0)
+        Key16.Margin = New Thickness(340, 212, 0, 0)
+
+        '  Qty2
+        Key2.Margin = New Thickness(462, 92, 0, 0)
+        Key7.Margin = New Thickness(462, 132, 0, 0)
+        Key12.Margin = New Thickness(462, 172, 0, 0)
+        Key17.Margin = New Thickness(462, 212, 0, 0)
+
+        '  Qty3
+        Key4.Margin = New Thickness(706, 92, 0, 0)
+        Key9.Margin = New Thickness(706, 132, 0, 0)
+        Key14.Margin = New Thickness(706, 172, 0, 0)
+        Key19.Margin = New Thickness(706, 212, 0, 0)
+
+        '  Qty4
+        Key5.Margin = New Thickness(828, 92, 0, 0)
+        Key10.Margin = New Thickness(828, 132, 0, 0)
+        Key15.Margin = New Thickness(828, 172, 0, 0)
+        Key20.Margin = New Thickness(828, 212, 0, 0)
+
+        '  KeyP
+        KeyA.Margin = New Thickness(342, 300, 0, 0)
+        KeyB.Margin = New Thickness(342, 341, 0, 0)
+        KeyX.Margin = New Thickness(342, 382, 0, 0)
+        KeyY.Margin = New Thickness(342, 423, 0, 0)
+        KeyP2.Margin = New Thickness(342, 464, 0, 0)
+
+        'Fwd Bwd Left Right Up Down
+        KeyFwd.Margin = New Thickness(601, 300, 0, 0)
+        KeyLeft.Margin = New Thickness(601, 341, 0, 0)
+        KeyBwd.Margin = New Thickness(601, 382, 0, 0)
+        KeyRight.Margin = New Thickness(601, 423, 0, 0)
+        KeyP1.Margin = New Thickness(601, 464, 0, 0)
+        KeyUp.Margin = New Thickness(727, 300, 0, 0)
+        KeyDown.Margin = New Thickness(727, 341, 0, 0)
+
+        KeyAA.Margin = New Thickness(850, 300, 0, 0)
+        KeyBB.Margin = New Thickness(850, 341, 0, 0)
+        KeyXX.Margin = New Thickness(850, 382, 0, 0)
+        KeyYY.Margin = New Thickness(850, 423, 0, 0)
+        KeyP3.Margin = New Thickness(850, 464, 0, 0)
+
+        KeyZ1.Margin = New Thickness(484, 513, 0, 0)
+        KeyZ2.Margin = New Thickness(606, 513, 0, 0)
+        KeyZ3.Margin = New Thickness(728, 513, 0, 0)
+        KeyZ4.Margin = New Thickness(850, 513, 0, 0)
+
+        'Set Std Flip
+        SetStd.Margin = New Thickness(727, 405, 0, 0)
+        SetFlip.Margin = New Thickness(727, 447, 0, 0)
+
+        'Sense Modes
+        senseFwd.Margin = New Thickness(465, 305, 0, 0)
+        senseLeft.Margin = New Thickness(465, 345, 0, 0)
+        senseBwd.Margin = New Thickness(465, 385, 0, 0)
+        senseRight.Margin = New Thickness(465, 425, 0, 0)
+        senseLabel.Margin = New Thickness(465, 279, 0, 0)
+
     End Sub
 
     Public Sub AlignFlip()
