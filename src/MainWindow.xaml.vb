@@ -944,6 +944,7 @@ Class MainWindow
                         ConfigLoad()
                         initialConfigLoading = False
                         KeyLayoutLoad()
+                        currentChannel = 100
                         DisableComponents()
                         MoveToSerialPortLoad()
                     End If
@@ -1042,6 +1043,7 @@ Class MainWindow
                 ConfigLoad()
                 initialConfigLoading = False
                 KeyLayoutLoad()
+                currentChannel = 100
                 DisableComponents()
                 MoveToSerialPortLoad()
             End Sub)
