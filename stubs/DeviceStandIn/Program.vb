@@ -7,8 +7,8 @@ Module Program
     Dim port As SerialPort
     Dim deviceVersion As String = "2"
     Dim shape As Integer = 0
-    ' Per channel digit (1 for channel 100, 2 for 200) and index: key codes 0-40,
-    ' sensitivities 43-46, modifiers 50-90, 97, usage mode 98.
+    ' Per channel digit (1 for channel 100, 2 for 200), the value at each index the program
+    ' writes: key codes 0-40, sensitivities 43-46, modifiers 50-90, usage mode 98.
     Dim settings(2, 99) As Integer
 
     Sub Main(args As String())
