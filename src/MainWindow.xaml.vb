@@ -311,8 +311,10 @@ Class MainWindow
 
     Public Sub keyLoadFromDevice(source As Object, e As ElapsedEventArgs)
         Dim strArray As String()
-        receivedData = ReceiveSerialData()
+        receivedData = receivedData & ReceiveSerialData()
         strArray = Split(receivedData, vbCrLf)
+        receivedData = strArray(strArray.Length - 1)
+        strArray(strArray.Length - 1) = ""
 
         For Each s In strArray
             Dim str As String
