@@ -581,6 +581,10 @@ Class MainWindow
                             If index = -1 Then
                                 keycode1 = 97
                                 keycode2 = 0
+                            ElseIf Array.IndexOf(ArrayKeyName, contentFirst) = -1 Or (contentSecond <> "" And Array.IndexOf(ArrayKeyName, contentSecond) = -1) Then
+                                InfoUpdate(keyContents & " is not in the " & keyboardLayout & " layout.")
+                                MainWindow1.IsEnabled = True
+                                Return
                             Else
                                 keycode1 = ArrayKeyCode(Array.IndexOf(ArrayKeyName, contentFirst))
                                 If contentSecond <> "" Then
