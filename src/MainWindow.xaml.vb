@@ -459,6 +459,9 @@ Class MainWindow
     End Sub
 
     Private Sub PresetList_MouseDoubleClick(sender As Object, e As MouseButtonEventArgs) Handles PresetList.MouseDoubleClick
+        If PresetList.SelectedItem Is Nothing Then
+            Return
+        End If
         DisableComponents()
 
         Try
