@@ -441,7 +441,9 @@ Class MainWindow
         Dim answer As String
         answer = InputBox("Please enter the preset name." & vbCrLf & "(Note the data will be overwritten.)", "Save Key Preset", "", 200, 100)
 
-        If answer <> "" Then
+        If answer.IndexOfAny(System.IO.Path.GetInvalidFileNameChars()) > -1 Then
+            InfoUpdate(answer & " is not a valid preset name.")
+        ElseIf answer <> "" Then
             Dim file As New System.IO.StreamWriter(System.IO.Directory.GetCurrentDirectory() & "\" & answer & ".mhp", False)
             file.WriteLine(connectedDevice)
             For i As Integer = 0 To ArrayKeyButton.Length - 1
