@@ -561,7 +561,7 @@ Class MainWindow
         Dim s As String = keyName
 
         If initialLoading = False Then
-            Application.Current.Dispatcher.BeginInvoke(
+            Application.Current.Dispatcher.Invoke(
                     Sub()
                         If SerialPort.IsOpen = False Then
                             InfoUpdate("No connection")
