@@ -495,11 +495,15 @@ Class MainWindow
                             presetLoading = True
 
                             For i As Integer = 0 To ArrayKeyButton.Length - 1
-                                inputData = file.ReadLine
-                                keyCode = inputData.Substring(0, inputData.IndexOf(" :_ "))
-                                keyContent = inputData.Substring(inputData.IndexOf(" :_ ") + 4)
-                                InfoUpdate(keyContent)
-                                UpdateKeyData(keyCode, keyContent)
+                                Try
+                                    inputData = file.ReadLine
+                                    keyCode = inputData.Substring(0, inputData.IndexOf(" :_ "))
+                                    keyContent = inputData.Substring(inputData.IndexOf(" :_ ") + 4)
+                                    InfoUpdate(keyContent)
+                                    UpdateKeyData(keyCode, keyContent)
+                                Catch
+                                    InfoUpdate("Key is not defined")
+                                End Try
                             Next
 
                             usageModeSelect = file.ReadLine
