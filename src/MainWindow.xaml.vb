@@ -54,7 +54,7 @@ Class MainWindow
             content = inputData.Substring(inputData.IndexOf(":") + 1)
             If tag = "keyboard" Then
                 keyboardLayout = content
-                KeyboardLayoutList.SelectedIndex = Int32.Parse(Array.IndexOf(ArrayKeyboard, keyboardLayout))
+                KeyboardLayoutList.SelectedIndex = Array.IndexOf(ArrayKeyboard, keyboardLayout)
             End If
             If tag = "comWait" Then
                 communicationWait = content
@@ -585,7 +585,7 @@ Class MainWindow
                                 contentSecond = keyContents.Substring(0, keyContents.IndexOf(" + "))
                             End If
 
-                            Dim index As Int32 = Int32.Parse(Array.IndexOf(ArrayFunction, s))
+                            Dim index As Int32 = Array.IndexOf(ArrayFunction, s)
 
                             If index = -1 Then
                                 keycode1 = 97
