@@ -74,11 +74,9 @@ Class MainWindow
 
     Public Sub ConfigWrite()
         Dim file As New System.IO.StreamWriter(System.IO.Directory.GetCurrentDirectory() & "\config.dat", False)
-        Dim comWait As String = communicationWait
-        Dim avrWait As String = avrdudeWait
         file.WriteLine("keyboard:" & keyboardLayout)
-        file.WriteLine("comWait:" & comWait)
-        file.WriteLine("avrWait:" & avrWait)
+        file.WriteLine("comWait:" & communicationWait)
+        file.WriteLine("avrWait:" & avrdudeWait)
         file.Close()
     End Sub
 
@@ -316,9 +314,7 @@ Class MainWindow
         receivedData = strArray(strArray.Length - 1)
         strArray(strArray.Length - 1) = ""
 
-        For Each s In strArray
-            Dim str As String
-            str = s
+        For Each str As String In strArray
             If str <> "" Then
 
                 Application.Current.Dispatcher.BeginInvoke(
@@ -415,11 +411,10 @@ Class MainWindow
     End Function
 
     Public Sub InfoUpdate(text As String)
-        Dim info As String = text
         Dim currentTime As DateTime = DateTime.Now
         Application.Current.Dispatcher.BeginInvoke(
                     Sub()
-                        InfoBox.Text = info & " (" & currentTime.ToString("HH:mm:ss") & ")" & vbCrLf & InfoBox.Text
+                        InfoBox.Text = text & " (" & currentTime.ToString("HH:mm:ss") & ")" & vbCrLf & InfoBox.Text
                     End Sub)
 
     End Sub
@@ -562,8 +557,6 @@ Class MainWindow
 
 
     Public Sub UpdateKeyData(keyName As String, keyContents As String)
-        Dim s As String = keyName
-
         If initialLoading = False Then
             Application.Current.Dispatcher.Invoke(
                     Sub()
@@ -585,7 +578,7 @@ Class MainWindow
                                 contentSecond = keyContents.Substring(0, keyContents.IndexOf(" + "))
                             End If
 
-                            Dim index As Int32 = Array.IndexOf(ArrayFunction, s)
+                            Dim index As Int32 = Array.IndexOf(ArrayFunction, keyName)
 
                             If index = -1 Then
                                 keycode1 = 97
@@ -631,7 +624,7 @@ Class MainWindow
 
                             MainWindow1.IsEnabled = True
                             If presetLoading = False Then
-                                InfoUpdate(s & " has been updated.")
+                                InfoUpdate(keyName & " has been updated.")
                             End If
                         End If
                     End Sub)
@@ -1083,7 +1076,6 @@ Class MainWindow
     Private Sub sensitivityUpdate(index As Integer, comboBoxSelected As Integer)
         If initialLoading = False Then
             Dim portWriteMode As Integer
-            Dim keycode As Integer
 
             Application.Current.Dispatcher.BeginInvoke(
             Sub()
@@ -1092,9 +1084,8 @@ Class MainWindow
                 Else
                     MainWindow1.IsEnabled = False
                     portWriteMode = currentChannel + index
-                    keycode = comboBoxSelected
                     Try
-                        SerialPort.Write(portWriteMode.ToString & keycode.ToString & ";")
+                        SerialPort.Write(portWriteMode.ToString & comboBoxSelected.ToString & ";")
                         If index = 43 Then
                             senseFwd.SelectedIndex = comboBoxSelected
                         End If
