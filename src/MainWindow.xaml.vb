@@ -1021,14 +1021,14 @@ Class MainWindow
             InfoUpdate(ex.Message)
         End Try
 
-        MoveToFirmwareUpdate2()
+        MoveToFirmwareUpdateFinish()
 
     End Sub
 
-    Public Sub MoveToFirmwareUpdate2()
+    Public Sub MoveToFirmwareUpdateFinish()
         Try
             LoadTimer = New System.Timers.Timer(1000)
-            AddHandler LoadTimer.Elapsed, AddressOf FirmwareUpdate2
+            AddHandler LoadTimer.Elapsed, AddressOf FirmwareUpdateFinish
             LoadTimer.AutoReset = False
             LoadTimer.Enabled = True
         Catch ex As System.Exception
@@ -1037,7 +1037,7 @@ Class MainWindow
 
     End Sub
 
-    Public Sub FirmwareUpdate2()
+    Public Sub FirmwareUpdateFinish()
 
         Thread.Sleep(10000)
 
