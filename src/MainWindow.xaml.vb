@@ -961,7 +961,7 @@ Class MainWindow
         End If
     End Sub
 
-    Private Sub Button_Click_1(sender As Object, e As RoutedEventArgs)
+    Private Sub FirmwareOpen_Click(sender As Object, e As RoutedEventArgs)
         Dim fileOpen As New FirmUpdate(currentComPort, avrdudeWait) With {
                 .Owner = Me
             }
