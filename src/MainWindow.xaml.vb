@@ -476,7 +476,7 @@ Class MainWindow
                     Sub()
                         Dim file As New System.IO.StreamReader(System.IO.Directory.GetCurrentDirectory() & "\" & PresetList.SelectedItem.ToString)
                         Dim inputData As String
-                        Dim keyCode As String
+                        Dim keyName As String
                         Dim keyContent As String
                         Dim usageModeSelect As Integer
 
@@ -492,10 +492,10 @@ Class MainWindow
                             For i As Integer = 0 To ArrayKeyButton.Length - 1
                                 Try
                                     inputData = file.ReadLine
-                                    keyCode = inputData.Substring(0, inputData.IndexOf(" :_ "))
+                                    keyName = inputData.Substring(0, inputData.IndexOf(" :_ "))
                                     keyContent = inputData.Substring(inputData.IndexOf(" :_ ") + 4)
                                     InfoUpdate(keyContent)
-                                    UpdateKeyData(keyCode, keyContent)
+                                    UpdateKeyData(keyName, keyContent)
                                 Catch
                                     InfoUpdate("Key is not defined")
                                 End Try
@@ -514,19 +514,19 @@ Class MainWindow
                             For i As Integer = 43 To 46
                                 Try
                                     inputData = file.ReadLine
-                                    keyCode = inputData.Substring(0, inputData.IndexOf(" :_ "))
+                                    keyName = inputData.Substring(0, inputData.IndexOf(" :_ "))
                                     keyContent = inputData.Substring(inputData.IndexOf(" :_ ") + 4)
 
-                                    If keyCode = "senseFwd" Then
+                                    If keyName = "senseFwd" Then
                                         sensitivityUpdate(43, keyContent)
                                     End If
-                                    If keyCode = "senseLeft" Then
+                                    If keyName = "senseLeft" Then
                                         sensitivityUpdate(44, keyContent)
                                     End If
-                                    If keyCode = "senseBwd" Then
+                                    If keyName = "senseBwd" Then
                                         sensitivityUpdate(45, keyContent)
                                     End If
-                                    If keyCode = "senseRight" Then
+                                    If keyName = "senseRight" Then
                                         sensitivityUpdate(46, keyContent)
                                     End If
 
