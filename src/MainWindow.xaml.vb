@@ -385,9 +385,9 @@ Class MainWindow
         End If
     End Sub
 
-    Public Sub StickSensitivity(targetComboBox As System.Windows.Controls.ComboBox, keyCode As Integer)
-        If keyCode <= 8 Then
-            targetComboBox.SelectedIndex = keyCode
+    Public Sub StickSensitivity(targetComboBox As System.Windows.Controls.ComboBox, sensitivity As Integer)
+        If sensitivity <= 8 Then
+            targetComboBox.SelectedIndex = sensitivity
         Else
             targetComboBox.SelectedIndex = 4
         End If
